@@ -1,0 +1,60 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class FrmBatchList
+
+    '''<summary>
+    '''form1 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents form1 As Global.System.Web.UI.HtmlControls.HtmlForm
+
+    '''<summary>
+    '''ddlMonth 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents ddlMonth As Global.System.Web.UI.WebControls.DropDownList
+
+    '''<summary>
+    '''tbAceWordNum 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents tbAceWordNum As Global.System.Web.UI.WebControls.TextBox
+
+    '''<summary>
+    '''ddlAceKind 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents ddlAceKind As Global.System.Web.UI.WebControls.DropDownList
+
+    '''<summary>
+    '''btnList 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents btnList As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''GridView1 控制項。
+    '''</summary>
+    '''<remarks>
+    '''自動產生的欄位。
+    '''修改為欄位宣告，從設計工具欄位檔案中移動。
+    '''</remarks>
+    Protected WithEvents GridView1 As Global.System.Web.UI.WebControls.GridView
+End Class
