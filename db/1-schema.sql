@@ -113,7 +113,7 @@ RETURNS TABLE AS RETURN (
     SELECT a.aceYear AS [年度], a.aceNo AS [系統號], a.aceMonth AS [月份], a.aceStartDate AS [開始日期]
          , a.aceWordNum AS [批號], a.aceMemo AS [備註]
          , (SELECT COUNT(*) FROM dbo.actPayeeDetail d WHERE d.aceYear=a.aceYear And d.aceNo=a.aceNo) AS [資料數量]
-         , (SELECT IsNull(SUM(d.acdAmount), 0) FROM dbo.actPayeeDetail d WHERE d.aceYear=a.aceYear And d.aceNo=a.aceNo) AS [應付總金額]
+         , (SELECT CAST(IsNull(SUM(d.acdAmount), 0) AS decimal(18,2)) FROM dbo.actPayeeDetail d WHERE d.aceYear=a.aceYear And d.aceNo=a.aceNo) AS [應付總金額]
          , a.aceVoucherNo AS [傳票號碼], a.aceCheckFlag AS [檢核旗標], a.acePassFlag AS [是否審核]
          , a.aceRemitFlag AS [是否匯款], a.aceRemitDate AS [匯款日期]
          , IsNull(k.pekParentCode, a.pekCode) AS [費用種類代碼], k.pekName AS [費用種類名稱]

@@ -23,8 +23,7 @@ Namespace MyCoreTools
 
         Protected Overrides Sub OnLoad(e As EventArgs)
             If CheckAuthentication AndAlso Not Request.IsAuthenticated Then
-                FormsAuthentication.RedirectToLoginPage()
-                Response.End()
+                Response.Redirect(FormsAuthentication.LoginUrl & "?ReturnUrl=" & HttpUtility.UrlEncode(Request.RawUrl))
             End If
             If CheckSession AndAlso MySessionTools.SessionManager.Login_UserName = "" Then
                 Response.Clear()

@@ -34,7 +34,7 @@ Public Class DownloadFiles
 
 
         If Not dtAttachment Is Nothing AndAlso dtAttachment.Rows.Count > 0 Then
-            DownloadTool.DownloadFile(CType(HttpContext.Current.Handler, System.Web.UI.Page), CType(dtAttachment.Rows(0)("attContent"), Byte()), CStr(dtAttachment.Rows(0)("attFileName")), CStr(dtAttachment.Rows(0)("attExtension")))
+            DownloadTool.DownloadFile(Me, CType(dtAttachment.Rows(0)("attContent"), Byte()), CStr(dtAttachment.Rows(0)("attFileName")), CStr(dtAttachment.Rows(0)("attExtension")))
         End If
     End Sub
 

@@ -107,11 +107,11 @@ Public Class FrmEMail
     Private Function GetAttachmentDataDT() As DataTable
         Dim dt As DataTable
         If strDefTableName.ToLower() = "mmsOutBox".ToLower() Then
-            dt = mmsOutBoxAttachment.GetSelectDT(intDefMailYear, intDefMailNo, 0, , "attYear,attMailNo,attNo", "ASC")
+            dt = mmsOutBoxAttachment.GetSelectDT(intDefMailYear, intDefMailNo, 0, "mailYear,mailNo,attNo", , "ASC")
         ElseIf strDefTableName.ToLower() = "mmsSentBox".ToLower() Then
-            dt = mmsSentBoxAttachment.GetSelectDT(intDefMailSentNo, 0, , "attMailSentNo,attNo", "ASC")
+            dt = mmsSentBoxAttachment.GetSelectDT(intDefMailSentNo, 0, "mailSentNo,attNo", , "ASC")
         ElseIf strDefTableName.ToLower() = "mmsTrashBox".ToLower() Then
-            dt = mmsTrashBoxAttachment.GetSelectDT(intDefTrashNo, 0, , "attMailtrashNo,attNo", "ASC")
+            dt = mmsTrashBoxAttachment.GetSelectDT(intDefTrashNo, 0, "trashNo,attNo", , "ASC")
         Else
             dt = mmsOutBoxAttachment.GetEmptyDT()
         End If
@@ -152,8 +152,21 @@ Public Class FrmEMail
         Return dt
     End Function
 
+    ''' <summary>
+    ''' 顯示中信件的附件，整理成寄件匣（與草稿夾）附件的欄位，信件年度與序號取自畫面。
+    ''' </summary>
     Private Function AttachmentDataCollection() As DataTable
-
+        Dim dt As DataTable = mmsOutBoxAttachment.GetEmptyDT()
+        For Each drAtt As DataRow In GetAttachmentDataDT().Rows
+            Dim dr As DataRow = dt.NewRow
+            For Each col As DataColumn In dt.Columns
+                If drAtt.Table.Columns.Contains(col.ColumnName) Then dr(col) = drAtt(col.ColumnName)
+            Next
+            dr("mailYear") = GetCtrlVal(Me, "ctl_mailYear")
+            dr("mailNo") = GetCtrlVal(Me, "ctl_mailNo")
+            dt.Rows.Add(dr)
+        Next
+        Return dt
     End Function
 
     Protected Sub btnSend_Click(sender As Object, e As EventArgs) Handles btnSend.Click

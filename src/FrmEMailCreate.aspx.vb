@@ -132,7 +132,7 @@ Public Class FrmEMailCreate
                 ' One timestamp per mail is used for the sent, create and modify times.
                 strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, Nothing, Nothing)
+                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailYear))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailFrom(strFrom))
                 ' The recipient is written as name followed by the address in angle brackets.
@@ -222,7 +222,7 @@ Public Class FrmEMailCreate
                 pParams = New MyDBTools.DBBaseTool.ParameterCollection
                 strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, Nothing, Nothing)
+                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailYear))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailFrom(strFrom))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailTo(dr("員工姓名") & "<" & dr("電子郵件") & ">"))

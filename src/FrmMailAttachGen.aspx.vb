@@ -60,7 +60,7 @@ Public Class FrmMailAttachGen
                 prtCollect = New ParameterCollection
                 Dim strDTime As String = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailYear(MySessionTools.SessionManager.Default_Year))
-                intMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", MySessionTools.SessionManager.Default_Year, "mailNo", 1, False)
+                intMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", MySessionTools.SessionManager.Default_Year, "mailNo", 1, False, cn, tr)
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailNo(intMailNo))
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailFrom(strFromAddr))
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailTo(dr("員工姓名") & "<" & dr("電子郵件") & ">"))
