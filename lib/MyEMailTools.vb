@@ -163,7 +163,7 @@ Namespace MyEMailTools
         End Sub
 
         Public Sub SendMail(parMessage As MailMessage)
-            objClient.Send(parMessage)
+            MailTool.SendMail(parMessage, objClient)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -186,7 +186,16 @@ Namespace MyEMailTools
     End Class
 
     Public Class MailTool
+        ''' <summary>
+        ''' 寄出郵件。Web.config 的 mailSettings 指定收件資料夾時，一律寫入該資料夾（不經 SSL）。
+        ''' </summary>
         Public Shared Sub SendMail(parMessage As MailMessage, parClient As SmtpClient)
+            Dim cfg As Configuration.SmtpSection = System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp")
+            If cfg IsNot Nothing AndAlso cfg.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                parClient.DeliveryMethod = cfg.DeliveryMethod
+                parClient.PickupDirectoryLocation = cfg.SpecifiedPickupDirectory.PickupDirectoryLocation
+                parClient.EnableSsl = False
+            End If
             parClient.Send(parMessage)
         End Sub
     End Class

@@ -17,7 +17,7 @@
 主旨 <asp:TextBox ID="ctl_mailSubject" runat="server" /><br />
 <CKEditor:CKEditorControl ID="ctl_mailContent" runat="server" />
 <asp:DataList ID="DataList1" runat="server">
-  <ItemTemplate><a href='DownloadFiles.ashx?tableName=<%#: Request.QueryString["TableName"] %>Attachment&amp;mailYear=<%#: Request.QueryString["MailYear"] %>&amp;mailNo=<%#: Request.QueryString["MailNo"] %>&amp;sentMailNo=<%#: Request.QueryString["MailSentNo"] %>&amp;trashNo=<%#: Request.QueryString["trashNo"] %>&amp;attNo=<%#: Eval("attNo") %>'><%#: Eval("attFileName") %>.<%#: Eval("attExtension") %></a></ItemTemplate>
+  <ItemTemplate><a href='DownloadFiles.ashx?tableName=<%# HttpUtility.UrlEncode(Request.QueryString["TableName"]) %>Attachment&amp;mailYear=<%# HttpUtility.UrlEncode(Request.QueryString["MailYear"]) %>&amp;mailNo=<%# HttpUtility.UrlEncode(Request.QueryString["MailNo"]) %>&amp;sentMailNo=<%# HttpUtility.UrlEncode(Request.QueryString["MailSentNo"]) %>&amp;trashNo=<%# HttpUtility.UrlEncode(Request.QueryString["trashNo"]) %>&amp;attNo=<%# Eval("attNo") %>'><%# HttpUtility.HtmlEncode(Eval("attFileName")) %>.<%# HttpUtility.HtmlEncode(Eval("attExtension")) %></a></ItemTemplate>
 </asp:DataList>
 <input type="hidden" id="ctl_MailYear" runat="server" />
 <input type="hidden" id="ctl_MailNo" runat="server" />

@@ -20,7 +20,7 @@
       </ItemTemplate>
     </asp:TemplateField>
     <asp:BoundField DataField="批號" HeaderText="批號" />
-    <asp:TemplateField HeaderText="收件人"><ItemTemplate><asp:Label ID="LBdgMailTo" runat="server" Text='<%#: Eval("收件人") %>' /></ItemTemplate></asp:TemplateField>
+    <asp:TemplateField HeaderText="收件人"><ItemTemplate><asp:Literal ID="LBdgMailTo" runat="server" Mode="Encode" Text='<%# Eval("收件人") %>' /></ItemTemplate></asp:TemplateField>
     <asp:HyperLinkField HeaderText="郵件主旨" DataTextField="郵件主旨" DataNavigateUrlFields="mailYear,mailNo" DataNavigateUrlFormatString="FrmEMail.aspx?TableName=mmsOutBox&amp;MailYear={0}&amp;MailNo={1}" Target="_blank" />
     <asp:TemplateField>
       <ItemTemplate><asp:LinkButton ID="btnDelete" runat="server" CommandName="Delete" CommandArgument='<%# Eval("mailNo") %>' Text="刪除" /></ItemTemplate>
