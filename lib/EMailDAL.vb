@@ -27,7 +27,7 @@ Namespace DB.EMail.DAT.DAL
             Return DBSQLTool.GetDBTable("SELECT * FROM " & parTable & " WHERE 1=0", Nothing)
         End Function
 
-        ''' <summary>依索引鍵判斷：已存在的資料更新，不存在的新增。</summary>
+        ''' <summary>依索引鍵判斷：已存在的資料更新（NULL 的欄位保留原值），不存在的新增。</summary>
         Friend Sub AutoUpdate(parTable As String, parKeyCols As String(), parDT As DataTable, parCn As SqlConnection, parTran As SqlTransaction)
             For Each dr As DataRow In parDT.Rows
                 Dim pc As New DBBaseTool.ParameterCollection
@@ -39,7 +39,7 @@ Namespace DB.EMail.DAT.DAL
                     lstCols.Add(col.ColumnName)
                     If Array.IndexOf(parKeyCols, col.ColumnName) >= 0 Then
                         lstWhere.Add(col.ColumnName & "=@" & col.ColumnName)
-                    Else
+                    ElseIf Not IsDBNull(dr(col)) Then
                         lstSet.Add(col.ColumnName & "=@" & col.ColumnName)
                     End If
                 Next

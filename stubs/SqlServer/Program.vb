@@ -189,6 +189,8 @@ Module Program
                 End Select
             Loop
         Catch ex As IOException
+        Catch ex As Exception
+            Console.WriteLine(ex)
         Finally
             If ses.Pg IsNot Nothing Then ses.Pg.Dispose()
             client.Close()

@@ -1,0 +1,91 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports System.Text.RegularExpressions
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The started site as a browser sees it (one cookie jar each), the database through the
+''' connection string the site uses, and the mail pickup folder.
+''' </summary>
+Public Class Site
+    Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080/")
+    Public Shared ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("MAIL_DIR"), "/tmp/uiemail/mail")
+    Private ReadOnly Client As HttpClient
+    Public LastUrl As String
+
+    Public Sub New(Optional signIn As Boolean = True)
+        Client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri(BaseUrl)}
+        If signIn Then Post("SignIn.ashx?ReturnUrl=%2fFrmMailBox.aspx", New Dictionary(Of String, String) From {{"userID", "admin"}, {"year", "115"}, {"month", "11"}})
+    End Sub
+
+    Public Function Response(url As String) As HttpResponseMessage
+        Dim res As HttpResponseMessage = Client.GetAsync(url).Result
+        LastUrl = res.RequestMessage.RequestUri.PathAndQuery
+        Return res
+    End Function
+
+    Public Function GetPage(url As String) As String
+        Dim res As HttpResponseMessage = Response(url)
+        Dim html As String = res.Content.ReadAsStringAsync().Result
+        Assert.True(res.IsSuccessStatusCode, html)
+        Return html
+    End Function
+
+    Public Function Post(url As String, fields As Dictionary(Of String, String)) As String
+        Dim res As HttpResponseMessage = Client.PostAsync(url, New FormUrlEncodedContent(fields)).Result
+        LastUrl = res.RequestMessage.RequestUri.PathAndQuery
+        Dim html As String = res.Content.ReadAsStringAsync().Result
+        Assert.True(res.IsSuccessStatusCode, html)
+        Return html
+    End Function
+
+    ''' <summary>Opens the page, then posts it back with its hidden state and the given name/value pairs.</summary>
+    Public Function PostBack(url As String, ParamArray nameValues As String()) As String
+        Dim fields As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(GetPage(url), "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
+            fields(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Next
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            fields(nameValues(i)) = nameValues(i + 1)
+        Next
+        Return Post(url, fields)
+    End Function
+
+    ''' <summary>The text of the page's alert, "" when it shows none.</summary>
+    Public Shared Function Alert(html As String) As String
+        Dim m As Match = Regex.Match(html, "alert\('(.*?)'\);")
+        Return If(m.Success, Regex.Unescape(m.Groups(1).Value), "")
+    End Function
+
+    Public Shared Function Query(sql As String) As DataTable
+        Return MyDBTools.DBSQLTool.GetDBTable(sql, Nothing)
+    End Function
+
+    Public Shared Function Count(sql As String) As Integer
+        Return CInt(Query(sql).Rows(0)(0))
+    End Function
+
+    Public Shared Function MailFiles() As String()
+        Directory.CreateDirectory(MailDir)
+        Return Directory.GetFiles(MailDir, "*.eml")
+    End Function
+
+    ''' <summary>The .eml files written after the given list was taken, waiting up to waitSeconds for count of them.</summary>
+    Public Shared Function NewMails(before As String(), count As Integer, Optional waitSeconds As Integer = 0) As String()
+        Dim found As String() = {}
+        For i As Integer = 0 To waitSeconds * 4
+            found = MailFiles().Except(before).Select(Function(f) File.ReadAllText(f)).ToArray
+            If found.Length >= count Then Exit For
+            Threading.Thread.Sleep(250)
+        Next
+        Return found
+    End Function
+
+    ''' <summary>Builds the batch's outbox mails again through FrmEMailCreate, one per employee.</summary>
+    Public Sub GenerateMails(aceNo As Integer, aceWordNum As String)
+        Dim html As String = PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=" & aceNo & "&aceWordNum=" & aceWordNum, "CBGouping", "on", "btnGenMail", "x")
+        Assert.Contains("筆郵件產生完畢", Alert(html))
+    End Sub
+End Class
