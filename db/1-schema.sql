@@ -1,4 +1,5 @@
 -- Mail boxes and the payables tables that the e-mail pages read (T-SQL, SQL Server).
+-- The drafts, sent and trash boxes have the columns of the outbox.
 CREATE TABLE dbo.mmsOutBox (
     mailYear smallint NOT NULL, mailNo int NOT NULL,
     mailFrom nvarchar(200) NULL, mailTo nvarchar(max) NULL, mailCC nvarchar(max) NULL, mailBCC nvarchar(max) NULL,
@@ -19,39 +20,17 @@ CREATE TABLE dbo.mmsOutBoxAttachment (
     CONSTRAINT PK_mmsOutBoxAttachment PRIMARY KEY (mailYear, mailNo, attNo)
 )
 GO
-CREATE TABLE dbo.mmsDraftsBox (
-    mailYear smallint NOT NULL, mailNo int NOT NULL,
-    mailFrom nvarchar(200) NULL, mailTo nvarchar(max) NULL, mailCC nvarchar(max) NULL, mailBCC nvarchar(max) NULL,
-    mailSubject nvarchar(500) NULL, mailContent nvarchar(max) NULL, mailAddrReply nvarchar(200) NULL,
-    mailContentFormat varchar(1) NULL, mailContentEncoding varchar(1) NULL, mailSubjectEncoding varchar(1) NULL,
-    mailReadNotification varchar(1) NULL, mailPriority varchar(1) NULL, mailAttachmentCode varchar(50) NULL,
-    mailAppointmentDTime varchar(20) NULL, mailDeliveryNotification varchar(1) NULL,
-    mailGroupCode varchar(20) NULL, mailDataSourCode varchar(50) NULL, mailSentIP varchar(50) NULL,
-    mailSentUser nvarchar(50) NULL, mailSentDTime varchar(20) NULL, mailCreateUser nvarchar(50) NULL,
-    mailCreateDTime varchar(20) NULL, mailModifyUser nvarchar(50) NULL, mailModifyDTime varchar(20) NULL,
-    CONSTRAINT PK_mmsDraftsBox PRIMARY KEY (mailNo)
-)
+SELECT * INTO dbo.mmsDraftsBox FROM dbo.mmsOutBox WHERE 1=0
 GO
-CREATE TABLE dbo.mmsDraftsBoxAttachment (
-    mailYear smallint NOT NULL, mailNo int NOT NULL, attNo int NOT NULL,
-    attFileName nvarchar(200) NULL, attExtension varchar(20) NULL, attContent varbinary(max) NULL,
-    attContentType varchar(100) NULL, attLength int NULL, attMemo nvarchar(500) NULL, attDesc nvarchar(500) NULL,
-    CONSTRAINT PK_mmsDraftsBoxAttachment PRIMARY KEY (mailNo, attNo)
-)
+ALTER TABLE dbo.mmsDraftsBox ADD CONSTRAINT PK_mmsDraftsBox PRIMARY KEY (mailNo)
 GO
-CREATE TABLE dbo.mmsSentBox (
-    mailSentNo int IDENTITY(1,1) NOT NULL,
-    mailYear smallint NOT NULL, mailNo int NOT NULL,
-    mailFrom nvarchar(200) NULL, mailTo nvarchar(max) NULL, mailCC nvarchar(max) NULL, mailBCC nvarchar(max) NULL,
-    mailSubject nvarchar(500) NULL, mailContent nvarchar(max) NULL, mailAddrReply nvarchar(200) NULL,
-    mailContentFormat varchar(1) NULL, mailContentEncoding varchar(1) NULL, mailSubjectEncoding varchar(1) NULL,
-    mailReadNotification varchar(1) NULL, mailPriority varchar(1) NULL, mailAttachmentCode varchar(50) NULL,
-    mailAppointmentDTime varchar(20) NULL, mailDeliveryNotification varchar(1) NULL,
-    mailGroupCode varchar(20) NULL, mailDataSourCode varchar(50) NULL, mailSentIP varchar(50) NULL,
-    mailSentUser nvarchar(50) NULL, mailSentDTime varchar(20) NULL, mailCreateUser nvarchar(50) NULL,
-    mailCreateDTime varchar(20) NULL, mailModifyUser nvarchar(50) NULL, mailModifyDTime varchar(20) NULL,
-    CONSTRAINT PK_mmsSentBox PRIMARY KEY (mailSentNo)
-)
+SELECT * INTO dbo.mmsDraftsBoxAttachment FROM dbo.mmsOutBoxAttachment WHERE 1=0
+GO
+ALTER TABLE dbo.mmsDraftsBoxAttachment ADD CONSTRAINT PK_mmsDraftsBoxAttachment PRIMARY KEY (mailNo, attNo)
+GO
+SELECT * INTO dbo.mmsSentBox FROM dbo.mmsOutBox WHERE 1=0
+GO
+ALTER TABLE dbo.mmsSentBox ADD mailSentNo int IDENTITY(1,1) NOT NULL CONSTRAINT PK_mmsSentBox PRIMARY KEY
 GO
 CREATE TABLE dbo.mmsSentBoxAttachment (
     mailSentNo int NOT NULL, attNo int NOT NULL,
@@ -60,19 +39,9 @@ CREATE TABLE dbo.mmsSentBoxAttachment (
     CONSTRAINT PK_mmsSentBoxAttachment PRIMARY KEY (mailSentNo, attNo)
 )
 GO
-CREATE TABLE dbo.mmsTrashBox (
-    trashNo int IDENTITY(1,1) NOT NULL,
-    mailYear smallint NOT NULL, mailNo int NOT NULL,
-    mailFrom nvarchar(200) NULL, mailTo nvarchar(max) NULL, mailCC nvarchar(max) NULL, mailBCC nvarchar(max) NULL,
-    mailSubject nvarchar(500) NULL, mailContent nvarchar(max) NULL, mailAddrReply nvarchar(200) NULL,
-    mailContentFormat varchar(1) NULL, mailContentEncoding varchar(1) NULL, mailSubjectEncoding varchar(1) NULL,
-    mailReadNotification varchar(1) NULL, mailPriority varchar(1) NULL, mailAttachmentCode varchar(50) NULL,
-    mailAppointmentDTime varchar(20) NULL, mailDeliveryNotification varchar(1) NULL,
-    mailGroupCode varchar(20) NULL, mailDataSourCode varchar(50) NULL, mailSentIP varchar(50) NULL,
-    mailSentUser nvarchar(50) NULL, mailSentDTime varchar(20) NULL, mailCreateUser nvarchar(50) NULL,
-    mailCreateDTime varchar(20) NULL, mailModifyUser nvarchar(50) NULL, mailModifyDTime varchar(20) NULL,
-    CONSTRAINT PK_mmsTrashBox PRIMARY KEY (trashNo)
-)
+SELECT * INTO dbo.mmsTrashBox FROM dbo.mmsOutBox WHERE 1=0
+GO
+ALTER TABLE dbo.mmsTrashBox ADD trashNo int IDENTITY(1,1) NOT NULL CONSTRAINT PK_mmsTrashBox PRIMARY KEY
 GO
 CREATE TABLE dbo.mmsTrashBoxAttachment (
     trashNo int NOT NULL, attNo int NOT NULL,
