@@ -58,23 +58,23 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub OutBoxDeletesToTrashAndSendsTheCheckedMail()
+    Public Sub OutBoxSendsTheCheckedMailsAndDeletesToTrash()
         Dim s As New Site
         s.GenerateMails(2, "102200")
-        Dim trash As Integer = Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment")
-        Dim html As String = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "__EVENTTARGET", "GridView1$ctl02$btnDelete")
-        Assert.Equal(1, Regex.Matches(html, "TableName=mmsOutBox").Count)
-        Assert.Equal(trash + 1, Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment"))
-
+        Site.Query("UPDATE mmsOutBox SET mailTo='壞地址<bad>' WHERE mailNo=(SELECT MAX(mailNo) FROM mmsOutBox WHERE mailGroupCode='102200')")
         Dim before As String() = Site.MailFiles()
-        html = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "GridView1$ctl02$CBdgSelect", "on", "btnBatchSendMail", "x")
-        Assert.Equal("郵件寄送完成。", Site.Alert(html))
+        Dim html As String = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "GridView1$ctl02$CBdgSelect", "on", "GridView1$ctl03$CBdgSelect", "on", "btnBatchSendMail", "x")
+        Assert.Equal("收件人：壞地址<bad>寄送失敗。" & vbCrLf, Site.Alert(html))
         Dim mails As String() = Site.NewMails(before, 1)
-        Assert.Single(mails)
-        Assert.Contains("<lin@example.com>", mails(0))
+        Assert.Contains("<chen@example.com>", mails.Single)
         Assert.Contains("Content-Disposition: attachment", mails(0), StringComparison.OrdinalIgnoreCase)
-        Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102200'"))
         Assert.Equal(1, Site.Count("SELECT COUNT(*) FROM mmsSentBox s JOIN mmsSentBoxAttachment a ON a.mailSentNo=s.mailSentNo WHERE s.mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox) And s.mailGroupCode='102200'"))
+
+        Dim trash As Integer = Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment")
+        html = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "__EVENTTARGET", "GridView1$ctl02$btnDelete")
+        Assert.DoesNotContain("TableName=mmsOutBox", html)
+        Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102200'"))
+        Assert.Equal(trash + 1, Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment"))
     End Sub
 
     <Fact>
