@@ -41,44 +41,37 @@ Namespace MyDBTools
             Return p
         End Function
 
-        Private Shared Function NewCommand(parSql As String, parParams As DBBaseTool.ParameterCollection, parCn As SqlConnection, parTran As SqlTransaction) As SqlCommand
-            Dim cmd As New SqlCommand(parSql, parCn, parTran)
-            If parParams IsNot Nothing Then cmd.Parameters.AddRange(parParams.ToArray)
-            Return cmd
-        End Function
-
-        ''' <summary>以指令取得資料表；未傳入連線時自行開關連線。</summary>
-        Public Shared Function GetDBTable(parSql As String, parParams As DBBaseTool.ParameterCollection, Optional parCn As SqlConnection = Nothing, Optional parTran As SqlTransaction = Nothing) As DataTable
+        ''' <summary>建立指令並交給 parRun 執行；未傳入連線時自行開關連線。</summary>
+        Private Shared Function RunCommand(Of T)(parSql As String, parParams As DBBaseTool.ParameterCollection, parCn As SqlConnection, parTran As SqlTransaction, parRun As Func(Of SqlCommand, T)) As T
             Dim IsNewCn As Boolean = parCn Is Nothing
             If IsNewCn Then parCn = NewCn()
             If parCn.State = ConnectionState.Closed Then parCn.Open()
-            Dim dt As New DataTable
             Try
-                Using cmd As SqlCommand = NewCommand(parSql, parParams, parCn, parTran)
+                Using cmd As New SqlCommand(parSql, parCn, parTran)
+                    If parParams IsNot Nothing Then cmd.Parameters.AddRange(parParams.ToArray)
+                    RunCommand = parRun(cmd)
+                    cmd.Parameters.Clear()
+                End Using
+            Finally
+                If IsNewCn Then CloseCn(parCn)
+            End Try
+        End Function
+
+        ''' <summary>以指令取得資料表。</summary>
+        Public Shared Function GetDBTable(parSql As String, parParams As DBBaseTool.ParameterCollection, Optional parCn As SqlConnection = Nothing, Optional parTran As SqlTransaction = Nothing) As DataTable
+            Return RunCommand(parSql, parParams, parCn, parTran,
+                Function(cmd)
+                    Dim dt As New DataTable
                     Using da As New SqlDataAdapter(cmd)
                         da.Fill(dt)
                     End Using
-                    cmd.Parameters.Clear()
-                End Using
-            Finally
-                If IsNewCn Then CloseCn(parCn)
-            End Try
-            Return dt
+                    Return dt
+                End Function)
         End Function
 
-        ''' <summary>執行指令並回傳異動筆數；未傳入連線時自行開關連線。</summary>
+        ''' <summary>執行指令並回傳異動筆數。</summary>
         Public Shared Function GetDBExec(parSql As String, parParams As DBBaseTool.ParameterCollection, Optional parCn As SqlConnection = Nothing, Optional parTran As SqlTransaction = Nothing) As Integer
-            Dim IsNewCn As Boolean = parCn Is Nothing
-            If IsNewCn Then parCn = NewCn()
-            If parCn.State = ConnectionState.Closed Then parCn.Open()
-            Try
-                Using cmd As SqlCommand = NewCommand(parSql, parParams, parCn, parTran)
-                    GetDBExec = cmd.ExecuteNonQuery()
-                    cmd.Parameters.Clear()
-                End Using
-            Finally
-                If IsNewCn Then CloseCn(parCn)
-            End Try
+            Return RunCommand(parSql, parParams, parCn, parTran, Function(cmd) cmd.ExecuteNonQuery())
         End Function
 
     End Class
