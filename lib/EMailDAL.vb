@@ -186,27 +186,28 @@ Namespace DB.EMail.DAT
             Next
         End Sub
 
-        ''' <summary>寄出的信件連同附件移到寄件備份。</summary>
+        ''' <summary>寄出的信件連同附件移到寄件備份，寄件時間記為現在。</summary>
         Public Shared Sub UpdateSentDateData(parMailYear As Integer, parMailNo As Integer, Optional parCn As SqlConnection = Nothing, Optional parTran As SqlTransaction = Nothing)
-            MoveData("mmsSentBox", "mailSentNo", parMailYear, parMailNo, parCn, parTran)
+            MoveData("mmsSentBox", "mailSentNo", "mailSentDTime", parMailYear, parMailNo, parCn, parTran)
         End Sub
 
-        ''' <summary>信件連同附件移到垃圾桶。</summary>
+        ''' <summary>信件連同附件移到垃圾桶，刪除時間（異動時間）記為現在。</summary>
         Public Shared Sub MoveDataToTrashBox(parMailYear As Integer, parMailNo As Integer, Optional parCn As SqlConnection = Nothing, Optional parTran As SqlTransaction = Nothing)
-            MoveData("mmsTrashBox", "trashNo", parMailYear, parMailNo, parCn, parTran)
+            MoveData("mmsTrashBox", "trashNo", "mailModifyDTime", parMailYear, parMailNo, parCn, parTran)
         End Sub
 
-        Private Shared Sub MoveData(parTable As String, parNoCol As String, parMailYear As Integer, parMailNo As Integer, parCn As SqlConnection, parTran As SqlTransaction)
+        Private Shared Sub MoveData(parTable As String, parNoCol As String, parDTimeCol As String, parMailYear As Integer, parMailNo As Integer, parCn As SqlConnection, parTran As SqlTransaction)
             Dim strAttCols As String = mmsOutBoxAttachment.ColumnList.Replace("mailYear,mailNo,", "")
             Dim strWhere As String = " WHERE mailYear=@parMailYear And mailNo=@parMailNo "
             Dim strSql As String =
-                " INSERT INTO " & parTable & " (" & mmsOutBox.ColumnList & ") SELECT " & mmsOutBox.ColumnList & " FROM mmsOutBox " & strWhere & ";" & vbCrLf &
+                " INSERT INTO " & parTable & " (" & mmsOutBox.ColumnList & ") SELECT " & mmsOutBox.ColumnList.Replace(parDTimeCol, "@parDTime") & " FROM mmsOutBox " & strWhere & ";" & vbCrLf &
                 " INSERT INTO " & parTable & "Attachment (" & parNoCol & "," & strAttCols & ") SELECT (SELECT MAX(" & parNoCol & ") FROM " & parTable & strWhere & ")," & strAttCols & " FROM mmsOutBoxAttachment " & strWhere & ";" & vbCrLf &
                 " DELETE FROM mmsOutBoxAttachment " & strWhere & ";" & vbCrLf &
                 " DELETE FROM mmsOutBox " & strWhere
             Dim pc As New DBBaseTool.ParameterCollection
             pc.Add(DBSQLTool.GetSqlParameter("@parMailYear", parMailYear, SqlDbType.SmallInt))
             pc.Add(DBSQLTool.GetSqlParameter("@parMailNo", parMailNo, SqlDbType.Int))
+            pc.Add(DBSQLTool.GetSqlParameter("@parDTime", Format(Now, "yyyy/MM/dd HH:mm:ss"), SqlDbType.VarChar))
             Dim cmd As SqlCommand = Nothing
             Dim IsNewTrans As Boolean = DBSQLTool.CheckConnection(cmd, parTran, parCn)
             Try

@@ -27,7 +27,7 @@ Namespace MyCoreTools
             End If
             If CheckSession AndAlso MySessionTools.SessionManager.Login_UserName = "" Then
                 Response.Clear()
-                Response.Write("<html><body><p>連線已逾時或尚未登入，請重新<a href=""" & FormsAuthentication.LoginUrl & "?ReturnUrl=" & HttpUtility.UrlEncode(Request.RawUrl) & """>登入</a>。</p></body></html>")
+                Response.Write("<html><head><meta charset=""utf-8"" /></head><body><p>連線已逾時或尚未登入，請重新<a href=""" & FormsAuthentication.LoginUrl & "?ReturnUrl=" & HttpUtility.UrlEncode(Request.RawUrl) & """>登入</a>。</p></body></html>")
                 Response.End()
             End If
             MyBase.OnLoad(e)

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" AutoEventWireup="false" Inherits="UI.EMail.Web.FrmEMail" %>
+<%@ Page Language="C#" AutoEventWireup="false" ValidateRequest="false" Inherits="UI.EMail.Web.FrmEMail" %>
 <%@ Register Assembly="WebStubs" Namespace="CKEditor.NET" TagPrefix="CKEditor" %>
 <!DOCTYPE html>
 <html>

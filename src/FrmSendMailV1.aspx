@@ -7,7 +7,6 @@
 <asp:Label ID="Label1" runat="server" /> <asp:Label ID="Label2" runat="server" /><br />
 <asp:DropDownList ID="DropDownList1" runat="server" AutoPostBack="true">
   <asp:ListItem Value="" Text="" />
-  <asp:ListItem Value="&lt;b&gt;寄件匣&lt;/b&gt;" Text="寄件匣" />
   <asp:ListItem Value="A&amp;B" Text="A&amp;B" />
 </asp:DropDownList>
 <asp:Label ID="Label3" runat="server" /><br />

@@ -8,11 +8,13 @@ Public Class PageTests
         Dim guest As New Site(signIn:=False)
         Assert.Contains("name=""userID""", guest.GetPage("FrmBatchList.aspx"))
         Assert.Equal("/SignIn.ashx?ReturnUrl=%2fFrmBatchList.aspx", guest.LastUrl)
-        Assert.Contains("連線已逾時或尚未登入", guest.GetPage("FrmOutBoxList.aspx"))
+        Dim html As String = guest.GetPage("FrmOutBoxList.aspx")
+        Assert.Contains("連線已逾時或尚未登入", html)
+        Assert.Contains("<meta charset=""utf-8"" />", html)
         Assert.Contains("郵件查詢", guest.GetPage("FrmMailSearch.aspx"))
         Assert.Contains("附件查詢", guest.GetPage("FrmAttachSearch.aspx"))
 
-        Dim html As String = guest.Post("SignIn.ashx?ReturnUrl=%2fFrmMailBox.aspx", New Dictionary(Of String, String) From {{"userID", "clerk"}, {"year", "115"}, {"month", "12"}})
+        html = guest.Post("SignIn.ashx?ReturnUrl=%2fFrmMailBox.aspx", New Dictionary(Of String, String) From {{"userID", "clerk"}, {"year", "115"}, {"month", "12"}})
         Assert.Equal("/FrmMailBox.aspx", guest.LastUrl)
         Assert.Contains("FrmOutBoxList.aspx", html)
         Assert.Contains("no-cache", html)
@@ -45,7 +47,7 @@ Public Class PageTests
         Assert.Equal(3, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102100'"))
         Assert.Equal(3, Site.Count("SELECT COUNT(*) FROM mmsOutBox o JOIN mmsOutBoxAttachment a ON a.mailYear=o.mailYear And a.mailNo=o.mailNo WHERE o.mailGroupCode='102100'"))
 
-        Dim html As String = s.PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=1&aceWordNum=102100", "btnGenMail", "x")
+        Dim html As String = s.PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=1&aceWordNum=102100", "CBGouping", Nothing, "btnGenMail", "x")
         Assert.Equal("共有4筆郵件產生完畢。請回主畫面點選寄送功能。", Site.Alert(html))
         Dim dt As DataTable = Site.Query("SELECT mailNo, mailTo, mailSubject FROM mmsOutBox WHERE mailGroupCode='102100' ORDER BY mailNo")
         Assert.Equal(4, dt.Rows.Count)
@@ -61,6 +63,7 @@ Public Class PageTests
     Public Sub OutBoxSendsTheCheckedMailsAndDeletesToTrash()
         Dim s As New Site
         s.GenerateMails(2, "102200")
+        Site.Query("UPDATE mmsOutBox SET mailSentDTime=NULL, mailModifyDTime='2020/01/01 00:00:00' WHERE mailGroupCode='102200'")
         Site.Query("UPDATE mmsOutBox SET mailTo='壞地址<bad>' WHERE mailNo=(SELECT MAX(mailNo) FROM mmsOutBox WHERE mailGroupCode='102200')")
         Dim before As String() = Site.MailFiles()
         Dim html As String = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "GridView1$ctl02$CBdgSelect", "on", "GridView1$ctl03$CBdgSelect", "on", "btnBatchSendMail", "x")
@@ -69,12 +72,14 @@ Public Class PageTests
         Assert.Contains("<chen@example.com>", mails.Single)
         Assert.Contains("Content-Disposition: attachment", mails(0), StringComparison.OrdinalIgnoreCase)
         Assert.Equal(1, Site.Count("SELECT COUNT(*) FROM mmsSentBox s JOIN mmsSentBoxAttachment a ON a.mailSentNo=s.mailSentNo WHERE s.mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox) And s.mailGroupCode='102200'"))
+        Site.AssertJustNow("SELECT mailSentDTime FROM mmsSentBox WHERE mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox)")
 
         Dim trash As Integer = Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment")
         html = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "__EVENTTARGET", "GridView1$ctl02$btnDelete")
         Assert.DoesNotContain("TableName=mmsOutBox", html)
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102200'"))
         Assert.Equal(trash + 1, Site.Count("SELECT COUNT(*) FROM mmsTrashBoxAttachment"))
+        Site.AssertJustNow("SELECT mailModifyDTime FROM mmsTrashBox WHERE trashNo=(SELECT MAX(trashNo) FROM mmsTrashBox)")
     End Sub
 
     <Fact>
@@ -115,19 +120,24 @@ Public Class PageTests
     <Fact>
     Public Sub EMailSaveStoresADraftAndSendSendsIt()
         Dim s As New Site
-        Dim html As String = s.PostBack("FrmEMail.aspx?TableName=mmsSentBox&MailSentNo=1", "ctl_mailSubject", "草稿測試", "btnSave", "x")
+        Dim html As String = s.PostBack("FrmEMail.aspx?TableName=mmsSentBox&MailSentNo=1", "ctl_mailSubject", "草稿測試", "ctl_mailCC", "陳大文<chen@example.com>", "ctl_mailContent", "<p>草稿<b>內容</b></p>", "btnSave", "x")
         Assert.Equal("已存製草稿夾中。", Site.Alert(html))
-        Assert.Equal("草稿測試", Site.Query("SELECT mailSubject FROM mmsDraftsBox WHERE mailNo=90").Rows(0)(0))
+        Dim draft As DataRow = Site.Query("SELECT * FROM mmsDraftsBox WHERE mailNo=90").Rows(0)
+        Assert.Equal(New Object() {"王小明<admin@example.com>", "林小芳<lin@example.com>", "陳大文<chen@example.com>", "草稿測試", "<p>草稿<b>內容</b></p>"},
+                     New Object() {draft("mailFrom"), draft("mailTo"), draft("mailCC"), draft("mailSubject"), draft("mailContent")})
         Assert.Equal(1, Site.Count("SELECT COUNT(*) FROM mmsDraftsBoxAttachment WHERE mailNo=90"))
 
         Dim before As String() = Site.MailFiles()
-        html = s.PostBack("FrmEMail.aspx?TableName=mmsTrashBox&trashNo=1", "btnSend", "x")
+        html = s.PostBack("FrmEMail.aspx?TableName=mmsTrashBox&trashNo=1", "ctl_mailCC", "陳大文<chen@example.com>", "ctl_mailContent", "<p>HTML 內容</p>", "btnSend", "x")
         Assert.Contains("寄送完成。');window.close();", html)
         Dim mails As String() = Site.NewMails(before, 1)
         Assert.Single(mails)
         Assert.Contains("<zhang@example.com>", mails(0))
+        Assert.Matches("Cc: .*<chen@example.com>", mails(0))
+        Assert.Contains("content-type: text/html", mails(0), StringComparison.OrdinalIgnoreCase)
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailNo=91"))
-        Assert.True(Site.Count("SELECT COUNT(*) FROM mmsSentBox WHERE mailNo=91") > 0)
+        Assert.Equal("<p>HTML 內容</p>", Site.Query("SELECT mailContent FROM mmsSentBox WHERE mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox WHERE mailNo=91)").Rows(0)(0))
+        Site.AssertJustNow("SELECT mailSentDTime FROM mmsSentBox WHERE mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox WHERE mailNo=91)")
     End Sub
 
     <Fact>
@@ -170,7 +180,10 @@ Public Class PageTests
     <Fact>
     Public Sub SendMailV1SendsAndSendsInTheBackground()
         Dim s As New Site
-        Assert.Contains("<span id=""Label3"">A&amp;B</span>", s.PostBack("FrmSendMailV1.aspx", "DropDownList1", "A&B"))
+        For Each opt As Match In Regex.Matches(s.GetPage("FrmSendMailV1.aspx"), "<option[^>]* value=""([^""]*)""")
+            Dim choice As String = Net.WebUtility.HtmlDecode(opt.Groups(1).Value)
+            Assert.Contains("<span id=""Label3"">" & Net.WebUtility.HtmlEncode(choice) & "</span>", s.PostBack("FrmSendMailV1.aspx", "DropDownList1", choice))
+        Next
 
         s.GenerateMails(2, "102200")
         Dim before As String() = Site.MailFiles()

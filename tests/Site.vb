@@ -41,16 +41,38 @@ Public Class Site
         Return html
     End Function
 
-    ''' <summary>Opens the page, then posts it back with its hidden state and the given name/value pairs.</summary>
+    ''' <summary>
+    ''' Opens the page, then posts it back as a browser does: its form fields with what they show (inputs that are
+    ''' not buttons, checked boxes only, each select's chosen option, textareas; none that is disabled), then the
+    ''' given name/value pairs over them (the clicked button among them; a value of Nothing unchecks the box).
+    ''' </summary>
     Public Function PostBack(url As String, ParamArray nameValues As String()) As String
+        Dim html As String = GetPage(url)
         Dim fields As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(GetPage(url), "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
-            fields(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        For Each m As Match In Regex.Matches(html, "<(?<tag>input)\b(?<attrs>[^>]*)>|<(?<tag>select|textarea)\b(?<attrs>[^>]*)>\r?\n?(?<inner>.*?)</\k<tag>>", RegexOptions.Singleline)
+            Dim attrs As String = m.Groups("attrs").Value
+            Dim name As String = Attribute(attrs, "name"), type As String = Attribute(attrs, "type")
+            If name = "" OrElse Regex.IsMatch(attrs, "\sdisabled\b") OrElse {"submit", "button", "image", "reset"}.Contains(type) Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(attrs, "\schecked\b") Then Continue For
+            Select Case m.Groups("tag").Value
+                Case "select"
+                    Dim options As Match() = Regex.Matches(m.Groups("inner").Value, "<option\b([^>]*)>").Cast(Of Match).ToArray
+                    Dim chosen As Match = If(options.FirstOrDefault(Function(o) Regex.IsMatch(o.Value, "\sselected\b")), options.FirstOrDefault)
+                    If chosen IsNot Nothing Then fields(name) = Attribute(chosen.Groups(1).Value, "value")
+                Case "textarea"
+                    fields(name) = WebUtility.HtmlDecode(m.Groups("inner").Value)
+                Case Else
+                    fields(name) = If(type = "checkbox" AndAlso Not Regex.IsMatch(attrs, "\svalue="), "on", Attribute(attrs, "value"))
+            End Select
         Next
         For i As Integer = 0 To nameValues.Length - 1 Step 2
-            fields(nameValues(i)) = nameValues(i + 1)
+            If nameValues(i + 1) Is Nothing Then fields.Remove(nameValues(i)) Else fields(nameValues(i)) = nameValues(i + 1)
         Next
         Return Post(url, fields)
+    End Function
+
+    Private Shared Function Attribute(attrs As String, name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(attrs, "\s" & name & "=""([^""]*)""").Groups(1).Value)
     End Function
 
     ''' <summary>The text of the page's alert, "" when it shows none.</summary>
@@ -83,9 +105,15 @@ Public Class Site
         Return found
     End Function
 
+    ''' <summary>The query's one value is a time in the pages' format, of the last minute.</summary>
+    Public Shared Sub AssertJustNow(sql As String)
+        Dim time As Date = Date.ParseExact(Query(sql).Rows(0)(0).ToString, "yyyy/MM/dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Assert.InRange(time, Now.AddMinutes(-1), Now)
+    End Sub
+
     ''' <summary>Builds the batch's outbox mails again through FrmEMailCreate, one per employee.</summary>
     Public Sub GenerateMails(aceNo As Integer, aceWordNum As String)
-        Dim html As String = PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=" & aceNo & "&aceWordNum=" & aceWordNum, "CBGouping", "on", "btnGenMail", "x")
+        Dim html As String = PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=" & aceNo & "&aceWordNum=" & aceWordNum, "btnGenMail", "x")
         Assert.Contains("筆郵件產生完畢", Alert(html))
     End Sub
 End Class
