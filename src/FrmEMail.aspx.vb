@@ -183,6 +183,7 @@ Public Class FrmEMail
         Catch ex As Exception
             tran.Rollback()
             WebMsgBox.Show(ex.Message)
+            Exit Sub
         Finally
             CloseCn(cn, cmd, tran)
         End Try

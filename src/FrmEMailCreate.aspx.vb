@@ -73,7 +73,7 @@ Public Class FrmEMailCreate
             Try
                 ' Deleting and regenerating share one transaction. If saving fails, the rollback
                 ' also restores the mails that were just deleted.
-                DeleteEMailInDB(intDefAceYear, strDefAceWordNum, sqlCn, sqlTrans)
+                DeleteEMailInDB(SessionManager.Default_Year, strDefAceWordNum, sqlCn, sqlTrans)
                 intTotalEMail = SaveEMailToDBByAcnEmpCode(intDefAceYear, intDefAceNo, sqlCn, sqlTrans)
                 ' The success message is shown only after the commit, so the count reflects mails
                 ' that were actually stored.
@@ -91,7 +91,7 @@ Public Class FrmEMailCreate
             Dim sqlCn As SqlClient.SqlConnection
             Dim IsNewTrans As Boolean = DBSQLTool.CheckConnection(sqlCmd, sqlTrans, sqlCn)
             Try
-                DeleteEMailInDB(intDefAceYear, strDefAceWordNum, sqlCn, sqlTrans)
+                DeleteEMailInDB(SessionManager.Default_Year, strDefAceWordNum, sqlCn, sqlTrans)
                 intTotalEMail = SaveEMailToDBByAcdNo(intDefAceYear, intDefAceNo, sqlCn, sqlTrans)
                 If IsNewTrans Then sqlTrans.Commit()
                 WebMsgBox.Show("共有" & intTotalEMail & "筆郵件產生完畢。請回主畫面點選寄送功能。")
@@ -167,7 +167,7 @@ Public Class FrmEMailCreate
                 ' and name. IsNull turns a null department into '' so that employees without a
                 ' department still match. The filter stays on the shared DefaultView and is
                 ' replaced on each pass.
-                dtActPayeeDetail.DefaultView.RowFilter = "IsNull([部門名稱],'')='" & dr("部門名稱") & "' And [員工代碼]='" & dr("員工代碼") & "' And [員工姓名]= '" & dr("員工姓名") & "'"
+                dtActPayeeDetail.DefaultView.RowFilter = "IsNull([部門名稱],'')='" & dr("部門名稱").ToString.Replace("'", "''") & "' And [員工代碼]='" & dr("員工代碼").ToString.Replace("'", "''") & "' And [員工姓名]= '" & dr("員工姓名").ToString.Replace("'", "''") & "'"
                 strAttachFile = AttachTrlCreate.GetMailAttachmentFile(dtActPayeeDetail.DefaultView.ToTable, dr)
                 '增加附件
                 pParams = New DBBaseTool.ParameterCollection

@@ -6,7 +6,7 @@
 <form id="form1" runat="server">
 <asp:Button ID="Button1" runat="server" Text="直接寄送" />
 <asp:Button ID="Button2" runat="server" Text="存入寄件匣" />
-<asp:Button ID="Button3" runat="server" Text="寄出批號 102100" />
+<asp:Button ID="Button3" runat="server" Text="寄出本批號寄件匣" />
 </form>
 </body>
 </html>

@@ -29,12 +29,13 @@ Public Class FrmMailAttachGen
         Dim cn As SqlClient.SqlConnection = NewCn()
         Dim drsGroup As DataTable = actPayeeSqlFun.GetActPayeeForEMailGroupDT(parAceYear, parAceNo, cn)
         Dim dtsAllPayee As DataTable = actPayeeSqlFun.GetActPayeeForEMailDT(parAceYear, parAceNo, True, cn)
+        CloseCn(cn)
         Dim strAttachCont As String = ""
         For Each dr As DataRow In drsGroup.Rows
             strAttachCont = ""
-            dtsAllPayee.DefaultView.RowFilter = "IsNull([部門名稱],'')='" & dr("部門名稱") & "'" _
-                & " And [員工代碼]='" & dr("員工代碼") & "'" _
-                & " And [員工姓名]= '" & dr("員工姓名") & "'"
+            dtsAllPayee.DefaultView.RowFilter = "IsNull([部門名稱],'')='" & dr("部門名稱").ToString.Replace("'", "''") & "'" _
+                & " And [員工代碼]='" & dr("員工代碼").ToString.Replace("'", "''") & "'" _
+                & " And [員工姓名]= '" & dr("員工姓名").ToString.Replace("'", "''") & "'"
             If 1 = 1 Then
                 strAttachCont = AttachTrlCreate.GetMailAttachmentFile(dtsAllPayee.DefaultView.ToTable)
             End If
@@ -122,6 +123,7 @@ Public Class FrmMailAttachGen
         Dim cn As SqlClient.SqlConnection = NewCn()
         '抓出所有領款人的資料
         Dim dtsAllPayee As DataTable = actPayeeSqlFun.GetActPayeeForEMailDT(parAceYear, parAceNo, False, cn)
+        CloseCn(cn)
         Dim strAttachCont As String = ""
 
         Dim webConfig As System.Configuration.Configuration = System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration(System.Web.HttpContext.Current.Request.ApplicationPath)
@@ -151,6 +153,7 @@ Public Class FrmMailAttachGen
                 End With
                 smtp.SendMail(mh.GetMailMessage)
             Catch ex As Exception
+                smtp.Dispose()
                 Throw ex
             Finally
                 mh.Dispose()
@@ -180,11 +183,11 @@ Public Class FrmMailAttachGen
 
     Protected Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
 
-        Dim strGroupCode As String = "102100"
+        Dim strGroupCode As String = Request("aceWordNum") & ""
         Dim sltFilter As String = " And mailGroupCode=@parAceWordNum "
         Dim prtCollectTmp As New MyDBTools.DBBaseTool.ParameterCollection
         prtCollectTmp.Add(GetSqlParameter("@parAceWordNum", strGroupCode, SqlDbType.VarChar))
-        Dim dts As DataTable = DB.EMail.DAT.DAL.MmsOutBox.GetSelectDT(intDefAceYear, 0, Nothing, sltFilter, Nothing, prtCollectTmp)
+        Dim dts As DataTable = DB.EMail.DAT.DAL.MmsOutBox.GetSelectDT(MySessionTools.SessionManager.Default_Year, 0, Nothing, sltFilter, Nothing, prtCollectTmp)
         Dim strAttachCont As String = ""
 
         Dim smtp As New SmtpHelper(GetGMailSmtpSrv("mailer@mail.example", "YOUR_SMTP_PASSWORD"))
@@ -213,16 +216,17 @@ Public Class FrmMailAttachGen
                 smtp.SendMail(mh.GetMailMessage)
                 DB.EMail.DAT.mmsOutBoxFun.UpdateSentDateData(dr("mailYear"), dr("mailNo"))
 
-                MyWebTools.WebMsgBox.Show("OK")
 
 
             Catch ex As Exception
+                smtp.Dispose()
                 Throw ex
             Finally
                 mh.Dispose()
                 mh = Nothing
             End Try
         Next
+        MyWebTools.WebMsgBox.Show("OK")
         smtp.Dispose()
         mh = Nothing
         smtp = Nothing

@@ -163,6 +163,7 @@ Public Class FrmSendMailV1
                 mmsOutBoxFun.UpdateSentDateData(CType(dr("mailYear"), Integer), CType(dr("mailNo"), Integer), cn, Nothing)
 
             Catch ex As Exception
+                If blnClosed = True Then DBSQLTool.CloseCn(cn)
                 Throw ex
             Finally
                 If objMailMessage IsNot Nothing Then objMailMessage.Attachments.Dispose()
@@ -183,8 +184,9 @@ Public Class FrmSendMailV1
     Private Sub SendMailV1()
 
         Dim dlg_Async As New dlg_AsyncSendMail(AddressOf SendMailAsync)
-        Dim callback As New AsyncCallback(AddressOf SendMailCallBack)
-        Dim lookupAsync As IAsyncResult = dlg_Async.BeginInvoke(callback, dlg_Async)
+        Dim lookupAsync As IAsyncResult = dlg_Async.BeginInvoke(Nothing, dlg_Async)
+        '回呼在本次回應結束前執行，統計結果才寫得進回應
+        SendMailCallBack(lookupAsync)
 
     End Sub
 
@@ -258,9 +260,11 @@ Public Class FrmSendMailV1
                         .SendMail(objMailMessageV2.GetMailMessage)
 
                         suc += 1
+                        intNo += 1
                         Label1.Text = "總共" & intCount & " 封郵件，已寄送" & intNo & "封郵件。"
 
                     Catch ex As Exception
+                        .Dispose()
                         Throw ex
                     Finally
                         objMailMessageV2.Dispose()
@@ -310,8 +314,7 @@ Public Class FrmSendMailV1
 
     Private Sub SendMailV2()
         Dim obj As New SendEmailDelegateV2(AddressOf SendEmailAsyncV2)
-        obj.BeginInvoke(New AsyncCallback(
-            AddressOf SendMailCallBackV2), obj)
+        SendMailCallBackV2(obj.BeginInvoke(Nothing, obj))
     End Sub
 
     Private Sub SendEmailAsyncV2()
@@ -375,6 +378,7 @@ Public Class FrmSendMailV1
                     Label1.Text = "總共" & intCount & " 封郵件，已寄送" & intNo & "封郵件。"
 
                 Catch ex As Exception
+                    .Dispose()
                     Throw ex
                 Finally
                     objMailMessageV2.Dispose()
@@ -390,8 +394,13 @@ Public Class FrmSendMailV1
         smtpSend = Nothing
     End Sub
 
-    Public Sub SendMailCallBackV2()
-        WebMsgBox.Show("完成。")
+    Public Sub SendMailCallBackV2(ByVal isr As IAsyncResult)
+        Try
+            CType(isr.AsyncState, SendEmailDelegateV2).EndInvoke(isr)
+            WebMsgBox.Show("完成。")
+        Catch ex As Exception
+            WebMsgBox.Show(ex.Message)
+        End Try
     End Sub
 
 #End Region
@@ -503,6 +512,7 @@ Public Class FrmSendMailV1
                     Label1.Text = "總共" & intCount & " 封郵件，已寄送" & intNo & "封郵件。"
 
                 Catch ex As Exception
+                    .Dispose()
                     Throw ex
                 Finally
                     objMailMessageV2.Dispose()
@@ -545,6 +555,8 @@ Public Class FrmSendMailV1
         mail = CType(e.UserState, Net.Mail.MailMessage)
         Dim subject As String
         subject = mail.Subject
+        mail.Dispose()
+        CType(sender, Net.Mail.SmtpClient).Dispose()
 
         If e.Cancelled Then Console.WriteLine("Send canceled for mail with subject [{0}].", subject)
         If e.Error IsNot Nothing Then

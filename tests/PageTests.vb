@@ -57,6 +57,13 @@ Public Class PageTests
         ' A batch with no payees leaves no mails and says so.
         html = s.PostBack("FrmEMailCreate.aspx?aceYear=115&aceNo=3&aceWordNum=102300", "btnGenMail", "x")
         Assert.Equal("共有0筆郵件產生完畢。請回主畫面點選寄送功能。", Site.Alert(html))
+
+        ' A session of another working year replaces the mails it made for the batch too.
+        Dim other As New Site(year:=114)
+        other.GenerateMails(1, "102100")
+        other.GenerateMails(1, "102100")
+        Assert.Equal(3, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102100' And mailYear=114"))
+        Site.Query("DELETE FROM mmsOutBoxAttachment WHERE mailYear=114; DELETE FROM mmsOutBox WHERE mailYear=114")
     End Sub
 
     <Fact>
@@ -68,7 +75,7 @@ Public Class PageTests
         Dim before As String() = Site.MailFiles()
         Dim html As String = s.PostBack("FrmOutBoxList.aspx?MailGroupCode=102200", "GridView1$ctl02$CBdgSelect", "on", "GridView1$ctl03$CBdgSelect", "on", "btnBatchSendMail", "x")
         Assert.Equal("收件人：壞地址<bad>寄送失敗。" & vbCrLf, Site.Alert(html))
-        Dim mails As String() = Site.NewMails(before, 1)
+        Dim mails As String() = Site.NewMails(before)
         Assert.Contains("<chen@example.com>", mails.Single)
         Assert.Contains("Content-Disposition: attachment", mails(0), StringComparison.OrdinalIgnoreCase)
         Assert.Equal(1, Site.Count("SELECT COUNT(*) FROM mmsSentBox s JOIN mmsSentBoxAttachment a ON a.mailSentNo=s.mailSentNo WHERE s.mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox) And s.mailGroupCode='102200'"))
@@ -130,7 +137,7 @@ Public Class PageTests
         Dim before As String() = Site.MailFiles()
         html = s.PostBack("FrmEMail.aspx?TableName=mmsTrashBox&trashNo=1", "ctl_mailCC", "陳大文<chen@example.com>", "ctl_mailContent", "<p>HTML 內容</p>", "btnSend", "x")
         Assert.Contains("寄送完成。');window.close();", html)
-        Dim mails As String() = Site.NewMails(before, 1)
+        Dim mails As String() = Site.NewMails(before)
         Assert.Single(mails)
         Assert.Contains("<zhang@example.com>", mails(0))
         Assert.Matches("Cc: .*<chen@example.com>", mails(0))
@@ -138,6 +145,13 @@ Public Class PageTests
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailNo=91"))
         Assert.Equal("<p>HTML 內容</p>", Site.Query("SELECT mailContent FROM mmsSentBox WHERE mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox WHERE mailNo=91)").Rows(0)(0))
         Site.AssertJustNow("SELECT mailSentDTime FROM mmsSentBox WHERE mailSentNo=(SELECT MAX(mailSentNo) FROM mmsSentBox WHERE mailNo=91)")
+
+        ' A mail that the database refuses is not sent, nor said to be.
+        before = Site.MailFiles()
+        html = s.PostBack("FrmEMail.aspx?TableName=mmsTrashBox&trashNo=1", "ctl_mailSubject", New String("長"c, 501), "btnSend", "x")
+        Assert.NotEqual("", Site.Alert(html))
+        Assert.DoesNotContain("寄送完成", html)
+        Assert.Empty(Site.NewMails(before))
     End Sub
 
     <Fact>
@@ -146,7 +160,7 @@ Public Class PageTests
         s.GenerateMails(2, "102200")
         Dim before As String() = Site.MailFiles()
         Assert.Contains("alert('寄送完成。');window.close();", s.GetPage("FrmSendMail.aspx?MailGroupCode=102200&MailYear=115"))
-        Assert.Equal(2, Site.NewMails(before, 2).Length)
+        Assert.Equal(2, Site.NewMails(before).Length)
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102200'"))
 
         Assert.Equal("傳入參數不正確，無法寄送電子信件。", Site.Alert(s.GetPage("FrmSendMail.aspx")))
@@ -157,7 +171,7 @@ Public Class PageTests
         Dim s As New Site
         Dim before As String() = Site.MailFiles()
         Assert.Equal("EMail重送完成。", Site.Alert(s.GetPage("FrmReSendMail.aspx?mailSentNo=1")))
-        Dim mails As String() = Site.NewMails(before, 1)
+        Dim mails As String() = Site.NewMails(before)
         Assert.Contains("<lin@example.com>", mails.Single)
         Assert.Contains("RTAwMgkxNTAwLjAw", mails.Single)
         Assert.Equal("傳入參數不正確，無法寄送電子信件。", Site.Alert(s.GetPage("FrmReSendMail.aspx")))
@@ -187,22 +201,28 @@ Public Class PageTests
 
         s.GenerateMails(2, "102200")
         Dim before As String() = Site.MailFiles()
-        s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button2", "x")
-        s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button3", "x")
-        Dim mails As String() = Site.NewMails(before, 4, 20)
+        Dim html As String = s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button2", "x")
+        Assert.Contains("<p>成功郵件數量：2</p>", html)
+        Assert.Contains("總共2 封郵件，已寄送2封郵件。", html)
+        Assert.Equal("完成。", Site.Alert(s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button3", "x")))
+        Dim mails As String() = Site.NewMails(before)
         Assert.Equal(4, mails.Length)
         Assert.All(mails, Sub(m) Assert.Contains(Now.ToString("yyyy'/'MM'/'dd"), m))
 
-        ' Without parameters the background sends find nothing to do and the site stays up.
+        ' Without parameters the sends find nothing to do and the site stays up.
         s.PostBack("FrmSendMailV1.aspx", "Button2", "x")
         s.PostBack("FrmSendMailV1.aspx", "Button3", "x")
-        Threading.Thread.Sleep(1000)
         Assert.Contains("FrmOutBoxList.aspx", s.GetPage("FrmMailBox.aspx"))
 
         before = Site.MailFiles()
         Assert.Equal("寄送完成。", Site.Alert(s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button1", "x")))
-        Assert.Equal(2, Site.NewMails(before, 2).Length)
+        Assert.Equal(2, Site.NewMails(before).Length)
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102200'"))
+
+        ' A mail that cannot be sent is reported, not taken for done.
+        s.GenerateMails(2, "102200")
+        Site.Query("UPDATE mmsOutBox SET mailTo='壞地址<bad>' WHERE mailNo=(SELECT MAX(mailNo) FROM mmsOutBox WHERE mailGroupCode='102200')")
+        Assert.Contains("e-mail address", Site.Alert(s.PostBack("FrmSendMailV1.aspx?MailGroupCode=102200&MailYear=115", "Button3", "x")))
     End Sub
 
     <Fact>
@@ -210,7 +230,7 @@ Public Class PageTests
         Dim s As New Site
         Dim before As String() = Site.MailFiles()
         s.PostBack("FrmMailAttachGen.aspx?aceYear=115&aceNo=2", "Button1", "x")
-        Dim mails As String() = Site.NewMails(before, 2)
+        Dim mails As String() = Site.NewMails(before)
         Assert.Equal(2, mails.Length)
         Assert.Contains(mails, Function(m) m.Contains("<chen@example.com>"))
 
@@ -219,14 +239,20 @@ Public Class PageTests
         Assert.Equal(4, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102100' And mailFrom='mailer@example.com'"))
         Assert.Equal(7, Site.Count("SELECT COUNT(*) FROM mmsOutBoxAttachment a JOIN mmsOutBox o ON a.mailYear=o.mailYear And a.mailNo=o.mailNo WHERE o.mailGroupCode='102100'"))
 
+        ' The third button sends the outbox of the batch that the request names.
+        s.GenerateMails(2, "102200")
         before = Site.MailFiles()
-        Assert.Equal("OK", Site.Alert(s.PostBack("FrmMailAttachGen.aspx?aceYear=115&aceNo=1", "Button3", "x")))
-        Assert.Equal(7, Site.NewMails(before, 7).Length)
+        Assert.Equal("OK", Site.Alert(s.PostBack("FrmMailAttachGen.aspx?aceYear=115&aceNo=2&aceWordNum=102200", "Button3", "x")))
+        Assert.Equal(2, Site.NewMails(before).Length)
+        Assert.Equal(7, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102100'"))
+        before = Site.MailFiles()
+        Assert.Equal("OK", Site.Alert(s.PostBack("FrmMailAttachGen.aspx?aceYear=115&aceNo=1&aceWordNum=102100", "Button3", "x")))
+        Assert.Equal(7, Site.NewMails(before).Length)
         Assert.Equal(0, Site.Count("SELECT COUNT(*) FROM mmsOutBox WHERE mailGroupCode='102100'"))
 
         before = Site.MailFiles()
         s.PostBack("FrmMailAttachGen.aspx?aceYear=115&aceNo=3", "Button1", "x")
-        Assert.Empty(Site.NewMails(before, 0))
+        Assert.Empty(Site.NewMails(before))
     End Sub
 
 End Class

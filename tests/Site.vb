@@ -15,9 +15,9 @@ Public Class Site
     Private ReadOnly Client As HttpClient
     Public LastUrl As String
 
-    Public Sub New(Optional signIn As Boolean = True)
+    Public Sub New(Optional signIn As Boolean = True, Optional year As Integer = 115)
         Client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer}) With {.BaseAddress = New Uri(BaseUrl)}
-        If signIn Then Post("SignIn.ashx?ReturnUrl=%2fFrmMailBox.aspx", New Dictionary(Of String, String) From {{"userID", "admin"}, {"year", "115"}, {"month", "11"}})
+        If signIn Then Post("SignIn.ashx?ReturnUrl=%2fFrmMailBox.aspx", New Dictionary(Of String, String) From {{"userID", "admin"}, {"year", year.ToString}, {"month", "11"}})
     End Sub
 
     Public Function Response(url As String) As HttpResponseMessage
@@ -94,15 +94,9 @@ Public Class Site
         Return Directory.GetFiles(MailDir, "*.eml")
     End Function
 
-    ''' <summary>The .eml files written after the given list was taken, waiting up to waitSeconds for count of them.</summary>
-    Public Shared Function NewMails(before As String(), count As Integer, Optional waitSeconds As Integer = 0) As String()
-        Dim found As String() = {}
-        For i As Integer = 0 To waitSeconds * 4
-            found = MailFiles().Except(before).Select(Function(f) File.ReadAllText(f)).ToArray
-            If found.Length >= count Then Exit For
-            Threading.Thread.Sleep(250)
-        Next
-        Return found
+    ''' <summary>The .eml files written after the given list was taken (the pages send before they answer).</summary>
+    Public Shared Function NewMails(before As String()) As String()
+        Return MailFiles().Except(before).Select(Function(f) File.ReadAllText(f)).ToArray
     End Function
 
     ''' <summary>The query's one value is a time in the pages' format, of the last minute.</summary>
