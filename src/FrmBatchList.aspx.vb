@@ -10,16 +10,16 @@ Public Class FrmBatchList
 
 #Region "Page InitComplete"
 
-    Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         Me.CheckAuthentication = True
         Me.CheckSession = True
         Me.AddMetaNoCache = True
     End Sub
 
-    Private Sub FrmActPayee_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub Page_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
     End Sub
 
-    Private Sub FrmActPayee_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
+    Private Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
     End Sub
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -30,10 +30,10 @@ Public Class FrmBatchList
         End If
     End Sub
 
-    Private Sub FrmActPayee_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
     End Sub
 
-    Private Sub FrmActPayee_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
+    Private Sub Page_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
     End Sub
 
 #End Region

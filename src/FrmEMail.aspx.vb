@@ -24,17 +24,17 @@ Public Class FrmEMail
     Dim intDefTrashNo As Integer
 
 
-    Private Sub FrmActPayee_Init(sender As Object, e As EventArgs) Handles MyBase.Init
+    Private Sub Page_Init(sender As Object, e As EventArgs) Handles MyBase.Init
         Me.CheckAuthentication = False
         Me.CheckSession = True
         Me.AddMetaNoCache = True
     End Sub
 
-    Private Sub FrmActPayee_InitComplete(sender As Object, e As EventArgs) Handles MyBase.InitComplete
+    Private Sub Page_InitComplete(sender As Object, e As EventArgs) Handles MyBase.InitComplete
 
     End Sub
 
-    Private Sub FrmActPayee_PreInit(sender As Object, e As EventArgs) Handles MyBase.PreInit
+    Private Sub Page_PreInit(sender As Object, e As EventArgs) Handles MyBase.PreInit
 
     End Sub
 
@@ -57,11 +57,11 @@ Public Class FrmEMail
         End If
     End Sub
 
-    Private Sub FrmActPayee_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(sender As Object, e As EventArgs) Handles Me.PreRender
 
     End Sub
 
-    Private Sub FrmActPayee_PreRenderComplete(sender As Object, e As EventArgs) Handles MyBase.PreRenderComplete
+    Private Sub Page_PreRenderComplete(sender As Object, e As EventArgs) Handles MyBase.PreRenderComplete
 
     End Sub
 

@@ -24,7 +24,7 @@ Public Class FrmEMailCreate
     Dim strDefAceWordNum As String
 
 
-    Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         CheckAuthentication = False
 
 
@@ -32,11 +32,11 @@ Public Class FrmEMailCreate
         AddMetaNoCache = True
     End Sub
 
-    Private Sub FrmActPayee_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub Page_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
 
     End Sub
 
-    Private Sub FrmActPayee_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
+    Private Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
 
     End Sub
 
@@ -52,11 +52,11 @@ Public Class FrmEMailCreate
         End If
     End Sub
 
-    Private Sub FrmActPayee_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
 
     End Sub
 
-    Private Sub FrmActPayee_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
+    Private Sub Page_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
 
     End Sub
 

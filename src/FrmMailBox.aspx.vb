@@ -3,17 +3,17 @@ Imports MyCoreTools
 Public Class FrmMailBox
     Inherits MyBasePage
 
-    Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         CheckAuthentication = True
         CheckSession = True
         AddMetaNoCache = True
     End Sub
 
-    Private Sub FrmActPayee_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub Page_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
 
     End Sub
 
-    Private Sub FrmActPayee_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
+    Private Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
 
     End Sub
 
@@ -23,11 +23,11 @@ Public Class FrmMailBox
         End If
     End Sub
 
-    Private Sub FrmActPayee_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
 
     End Sub
 
-    Private Sub FrmActPayee_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
+    Private Sub Page_PreRenderComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRenderComplete
 
     End Sub
 End Class

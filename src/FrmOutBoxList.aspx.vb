@@ -6,7 +6,7 @@ Imports MySessionTools
 Public Class FrmOutBoxList
   Inherits MyBasePage
 
-  Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+  Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         CheckAuthentication = False
         CheckSession = True
         AddMetaNoCache = True

@@ -6,7 +6,7 @@ Partial Class FrmReSendMail
 
   Private intMailSentNo As Integer
 
-	Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+	Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
 		CheckAuthentication = False
 		CheckSession = True
 		AddMetaNoCache = True

@@ -38,7 +38,7 @@ Public Class FrmSendMailV1
 
 #Region "Load Event"
 
-    Private Sub FrmActPayee_Init(sender As Object, e As EventArgs) Handles Me.Init
+    Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
         Me.CheckAuthentication = False '是否檢查登入 (True/False)
         Me.CheckSession = True '是否檢查連線
         Me.AddMetaNoCache = True

@@ -11,7 +11,7 @@ Partial Public Class FrmSentBoxList
     Inherits MyBasePage
 
 
-    Private Sub FrmActPayee_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+    Private Sub Page_Init(sender As Object, e As System.EventArgs) Handles Me.Init
         CheckAuthentication = False
         CheckSession = True
         AddMetaNoCache = True
