@@ -121,7 +121,7 @@ Public Class FrmEMailCreate
         Dim strAttachFile As String = ""
         ' The sender address is looked up once and used for every mail in the batch.
         Dim strFrom As String = BL.SysData.Biz.sysBaseUser.GetUserEMail(SessionManager.Default_UserSysNo, True)
-        Dim pMailYear As Integer
+        Dim pMailNo As Integer
         Dim pParams As MyDBTools.DBBaseTool.ParameterCollection
         Dim strSentDate As String
         Dim intTotalEMailSuccess As Integer = 0
@@ -132,8 +132,8 @@ Public Class FrmEMailCreate
                 ' One timestamp per mail is used for the sent, create and modify times.
                 strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
-                pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailYear))
+                pMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
+                pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailNo))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailFrom(strFrom))
                 ' The recipient is written as name followed by the address in angle brackets.
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailTo(dr("員工姓名") & "<" & dr("電子郵件") & ">"))
@@ -172,7 +172,7 @@ Public Class FrmEMailCreate
                 '增加附件
                 pParams = New DBBaseTool.ParameterCollection
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailNo(pMailYear))
+                pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailNo(pMailNo))
                 ' Each mail carries exactly one attachment, so attNo is always 1.
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.attNo(1))
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.attFileName(dr("員工姓名") & "_" & dr("月份") & "_Salary"))
@@ -212,7 +212,7 @@ Public Class FrmEMailCreate
         Dim dtActPayeeDetail As DataTable = actPayeeSqlFun.GetActPayeeForEMailDT(parAceYear, parAceNo, False, parSqlCn, parSqlTrans)
         Dim strAttachFile As String = ""
         Dim strFrom As String = BL.SysData.Biz.sysBaseUser.GetUserEMail(SessionManager.Default_UserSysNo, True)
-        Dim pMailYear As Integer
+        Dim pMailNo As Integer
         Dim pParams As MyDBTools.DBBaseTool.ParameterCollection
         Dim strSentDate As String
         Dim intTotalEMailSuccess As Integer = 0
@@ -222,8 +222,8 @@ Public Class FrmEMailCreate
                 pParams = New MyDBTools.DBBaseTool.ParameterCollection
                 strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pMailYear = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
-                pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailYear))
+                pMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
+                pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailNo))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailFrom(strFrom))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailTo(dr("員工姓名") & "<" & dr("電子郵件") & ">"))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailCC(""))
@@ -255,7 +255,7 @@ Public Class FrmEMailCreate
                 '增加附件
                 pParams = New DBBaseTool.ParameterCollection
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailYear(SessionManager.Default_Year))
-                pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailNo(pMailYear))
+                pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.mailNo(pMailNo))
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.attNo(1))
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.attFileName(dr("員工姓名") & "_" & dr("月份") & "_Salary"))
                 pParams.Add(DataModule.mmsOutBoxAttachment.TableDBParameter.attExtension("xls"))
