@@ -53,7 +53,7 @@ Namespace DB.EMail.DAT.DAL
         End Sub
     End Module
 
-    Public Class MmsOutBox
+    Public Class mmsOutBox
         Inherits DataModule.mmsOutBox
         Private Shared ReadOnly KeyCols As String() = {"mailYear", "mailNo"}
 
@@ -175,7 +175,7 @@ Namespace DB.EMail.DAT
                 strWhere = " And mailGroupCode=@parMailGroupCode "
                 pc.Add(DBSQLTool.GetSqlParameter("@parMailGroupCode", parMailGroupCode, SqlDbType.VarChar))
             End If
-            Dim dtOutBox As DataTable = DAL.MmsOutBox.GetSelectDT(parMailYear, parMailNo, , strWhere, , pc, , parCn, parTran)
+            Dim dtOutBox As DataTable = DAL.mmsOutBox.GetSelectDT(parMailYear, parMailNo, , strWhere, , pc, , parCn, parTran)
             Dim smtp As Net.Mail.SmtpClient = SmtpServer.GetHiNetSmtpSrv
             For Each dr As DataRow In dtOutBox.Rows
                 Dim dtAtt As DataTable = DAL.mmsOutBoxAttachment.GetSelectDT(dr("mailYear"), dr("mailNo"), 0, , , , , , parCn, parTran)
@@ -239,7 +239,7 @@ Namespace UI.EMail.DAT
 
     ''' <summary>寄件匣：欄位定義與資料存取。</summary>
     Public Class mmsOutBox
-        Inherits DB.EMail.DAT.DAL.MmsOutBox
+        Inherits DB.EMail.DAT.DAL.mmsOutBox
     End Class
 
     Public Class mmsOutBoxAttachment

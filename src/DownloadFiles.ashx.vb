@@ -20,7 +20,7 @@ Public Class DownloadFiles
 
         Select Case tableName.ToLower
             Case "mmsDraftsBoxAttachment".ToLower
-                dtAttachment = MmsDraftsBoxAttachment.GetSelectDT(mailNo, attNo)
+                dtAttachment = mmsDraftsBoxAttachment.GetSelectDT(mailNo, attNo)
 
             Case "mmsOutBoxAttachment".ToLower
                 dtAttachment = mmsOutBoxAttachment.GetSelectDT(mailYear, mailNo, attNo)

@@ -161,7 +161,7 @@ Public Class FrmEMailCreate
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailCreateDTime(strSentDate))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailModifyUser(SessionManager.Login_UserName))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailModifyDTime(strSentDate))
-                DBSQLTool.GetDBExec(DAL.MmsOutBox.GetInsertSql, pParams, parSqlCn, parSqlTrans)
+                DBSQLTool.GetDBExec(DAL.mmsOutBox.GetInsertSql, pParams, parSqlCn, parSqlTrans)
                 strAttachFile = ""
                 ' This picks the detail rows of the current group row's department, employee code
                 ' and name. IsNull turns a null department into '' so that employees without a
@@ -248,7 +248,7 @@ Public Class FrmEMailCreate
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailCreateDTime(strSentDate))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailModifyUser(SessionManager.Login_UserName))
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailModifyDTime(strSentDate))
-                DBSQLTool.GetDBExec(DAL.MmsOutBox.GetInsertSql, pParams, parSqlCn, parSqlTrans)
+                DBSQLTool.GetDBExec(DAL.mmsOutBox.GetInsertSql, pParams, parSqlCn, parSqlTrans)
 
                 strAttachFile = AttachTrlCreate.GetMailAttachmentFile(dr)
 

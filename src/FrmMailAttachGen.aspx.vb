@@ -92,7 +92,7 @@ Public Class FrmMailAttachGen
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailCreateDTime(strDTime))
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailModifyUser(Login_UserName))
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailModifyDTime(strDTime))
-                GetDBExec(DAL.MmsOutBox.GetInsertSql, prtCollect, cn, tr)
+                GetDBExec(DAL.mmsOutBox.GetInsertSql, prtCollect, cn, tr)
 
                 strAttachCont = AttachTrlCreate.GetMailAttachmentFile(dr)
                 prtCollect = New ParameterCollection
@@ -187,7 +187,7 @@ Public Class FrmMailAttachGen
         Dim sltFilter As String = " And mailGroupCode=@parAceWordNum "
         Dim prtCollectTmp As New MyDBTools.DBBaseTool.ParameterCollection
         prtCollectTmp.Add(GetSqlParameter("@parAceWordNum", strGroupCode, SqlDbType.VarChar))
-        Dim dts As DataTable = DB.EMail.DAT.DAL.MmsOutBox.GetSelectDT(MySessionTools.SessionManager.Default_Year, 0, Nothing, sltFilter, Nothing, prtCollectTmp)
+        Dim dts As DataTable = DB.EMail.DAT.DAL.mmsOutBox.GetSelectDT(MySessionTools.SessionManager.Default_Year, 0, Nothing, sltFilter, Nothing, prtCollectTmp)
         Dim strAttachCont As String = ""
 
         Dim smtp As New SmtpHelper(GetGMailSmtpSrv("mailer@mail.example", "YOUR_SMTP_PASSWORD"))

@@ -102,7 +102,7 @@ Partial Class FrmSendMail
             p.Add(DBSQLTool.GetSqlParameter("@parMailGroupCode", strDefMailGroupCode, SqlDbType.VarChar))
         End If
 
-        Dim dtOutBox As DataTable = DB.EMail.DAT.DAL.MmsOutBox.GetSelectDT(intDefMailYear, intDefMailNo, Nothing, strWhere, Nothing, p, , sqlcnn)
+        Dim dtOutBox As DataTable = DB.EMail.DAT.DAL.mmsOutBox.GetSelectDT(intDefMailYear, intDefMailNo, Nothing, strWhere, Nothing, p, , sqlcnn)
 
         Dim mailMessage As Net.Mail.MailMessage
         Dim mailFolderNM As String = ""
