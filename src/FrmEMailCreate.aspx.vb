@@ -130,7 +130,7 @@ Public Class FrmEMailCreate
             For Each dr As DataRow In dtActPayee.Rows
                 pParams = New MyDBTools.DBBaseTool.ParameterCollection
                 ' One timestamp per mail is used for the sent, create and modify times.
-                strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
+                strSentDate = Format(Now(), "yyyy/MM/dd HH:mm:ss")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
                 pMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailNo))
@@ -220,7 +220,7 @@ Public Class FrmEMailCreate
         Try
             For Each dr As DataRow In dtActPayeeDetail.Rows
                 pParams = New MyDBTools.DBBaseTool.ParameterCollection
-                strSentDate = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
+                strSentDate = Format(Now(), "yyyy/MM/dd HH:mm:ss")
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailYear(SessionManager.Default_Year))
                 pMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", SessionManager.Default_Year, "mailNo", 1, False, parSqlCn, parSqlTrans)
                 pParams.Add(DataModule.mmsOutBox.TableDBParameter.mailNo(pMailNo))

@@ -36,9 +36,7 @@ Public Class FrmMailAttachGen
             dtsAllPayee.DefaultView.RowFilter = "IsNull([部門名稱],'')='" & dr("部門名稱").ToString.Replace("'", "''") & "'" _
                 & " And [員工代碼]='" & dr("員工代碼").ToString.Replace("'", "''") & "'" _
                 & " And [員工姓名]= '" & dr("員工姓名").ToString.Replace("'", "''") & "'"
-            If 1 = 1 Then
-                strAttachCont = AttachTrlCreate.GetMailAttachmentFile(dtsAllPayee.DefaultView.ToTable)
-            End If
+            strAttachCont = AttachTrlCreate.GetMailAttachmentFile(dtsAllPayee.DefaultView.ToTable)
         Next
     End Function
     Private Sub SaveEMailToDB(ByVal parAceYear As Integer, ByVal parAceNo As Integer)
@@ -59,7 +57,7 @@ Public Class FrmMailAttachGen
         Try
             For Each dr As DataRow In dtsAllPayee.Rows
                 prtCollect = New ParameterCollection
-                Dim strDTime As String = Format(Format(Now(), "yyyy/MM/dd HH:mm:ss"), "")
+                Dim strDTime As String = Format(Now(), "yyyy/MM/dd HH:mm:ss")
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailYear(MySessionTools.SessionManager.Default_Year))
                 intMailNo = ToolsFun.MsDbFun.GetDbTableYearInc("mmsOutBox", "mailYear", MySessionTools.SessionManager.Default_Year, "mailNo", 1, False, cn, tr)
                 prtCollect.Add(mmsOutBox.TableDBParameter.mailNo(intMailNo))

@@ -93,14 +93,12 @@ Public Class FrmSendMailV1
                     .MailSubject = drMessageRow(mmsOutBox.TableColName.mailSubject)
 
                     .MailContent = drMessageRow(mmsOutBox.TableColName.mailContent)
-                    .MailContentFormat = CType(MailFun.GetEMailContentFormat(drMessageRow(mmsOutBox.TableColName.mailContentFormat)),  _
-                                                EnumFun.BodyFormat)
+                    .MailContentFormat = MailFun.GetEMailContentFormat(drMessageRow(mmsOutBox.TableColName.mailContentFormat))
                     .MailContentEncoding = MailFun.GetEMailContentEncoding(drMessageRow(mmsOutBox.TableColName.mailContentEncoding))
                     .MailSubjectEncoding = MailFun.GetEMailContentEncoding(drMessageRow(mmsOutBox.TableColName.mailSubjectEncoding))
 
                     .MailReadNotification = BooleanTool.StringToBoolean(drMessageRow(mmsOutBox.TableColName.mailReadNotification))
-                    .MailDeliveryNotification = CType(BooleanTool.StringToBoolean(drMessageRow(mmsOutBox.TableColName.mailDeliveryNotification)),  _
-                                                        Net.Mail.DeliveryNotificationOptions)
+                    .MailDeliveryNotification = BooleanTool.StringToBoolean(drMessageRow(mmsOutBox.TableColName.mailDeliveryNotification))
                     .MailPriority = MailFun.GetEMailPriority(drMessageRow(mmsOutBox.TableColName.mailPriority))
                     .MailAttachment = MailFun.GetEMailAttachments(drMessageRow, False)
 
@@ -184,9 +182,8 @@ Public Class FrmSendMailV1
     Private Sub SendMailV1()
 
         Dim dlg_Async As New dlg_AsyncSendMail(AddressOf SendMailAsync)
-        Dim lookupAsync As IAsyncResult = dlg_Async.BeginInvoke(Nothing, dlg_Async)
         '回呼在本次回應結束前執行，統計結果才寫得進回應
-        SendMailCallBack(lookupAsync)
+        SendMailCallBack(dlg_Async.BeginInvoke(Nothing, dlg_Async))
 
     End Sub
 
@@ -244,14 +241,12 @@ Public Class FrmSendMailV1
                             .MailSubject = dr(mmsOutBox.TableColName.mailSubject) & "-" & mailDate
 
                             .MailContent = dr(mmsOutBox.TableColName.mailContent)
-                            .MailContentFormat = CType(MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat)),  _
-                                                        EnumFun.BodyFormat)
+                            .MailContentFormat = MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat))
                             .MailContentEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailContentEncoding))
                             .MailSubjectEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailSubjectEncoding))
 
                             .MailReadNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailReadNotification))
-                            .MailDeliveryNotification = CType(BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification)),  _
-                                                                Net.Mail.DeliveryNotificationOptions)
+                            .MailDeliveryNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification))
                             .MailPriority = MailFun.GetEMailPriority(dr(mmsOutBox.TableColName.mailPriority))
                             .MailAttachment = MailFun.GetEMailAttachments(attachDT, False)
 
@@ -359,14 +354,12 @@ Public Class FrmSendMailV1
                         .MailSubject = dr(mmsOutBox.TableColName.mailSubject) & "-" & mailDate
 
                         .MailContent = dr(mmsOutBox.TableColName.mailContent)
-                        .MailContentFormat = CType(MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat)),  _
-                                                    EnumFun.BodyFormat)
+                        .MailContentFormat = MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat))
                         .MailContentEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailContentEncoding))
                         .MailSubjectEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailSubjectEncoding))
 
                         .MailReadNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailReadNotification))
-                        .MailDeliveryNotification = CType(BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification)),  _
-                                                            Net.Mail.DeliveryNotificationOptions)
+                        .MailDeliveryNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification))
                         .MailPriority = MailFun.GetEMailPriority(dr(mmsOutBox.TableColName.mailPriority))
                         .MailAttachment = MailFun.GetEMailAttachments(attachDT, False)
 
@@ -492,14 +485,12 @@ Public Class FrmSendMailV1
                         .MailSubject = dr(mmsOutBox.TableColName.mailSubject) & "-" & mailDate
 
                         .MailContent = dr(mmsOutBox.TableColName.mailContent)
-                        .MailContentFormat = CType(MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat)),  _
-                                                EnumFun.BodyFormat)
+                        .MailContentFormat = MailFun.GetEMailContentFormat(dr(mmsOutBox.TableColName.mailContentFormat))
                         .MailContentEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailContentEncoding))
                         .MailSubjectEncoding = MailFun.GetEMailContentEncoding(dr(mmsOutBox.TableColName.mailSubjectEncoding))
 
                         .MailReadNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailReadNotification))
-                        .MailDeliveryNotification = CType(BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification)),  _
-                                                            Net.Mail.DeliveryNotificationOptions)
+                        .MailDeliveryNotification = BooleanTool.StringToBoolean(dr(mmsOutBox.TableColName.mailDeliveryNotification))
                         .MailPriority = MailFun.GetEMailPriority(dr(mmsOutBox.TableColName.mailPriority))
                         .MailAttachment = MailFun.GetEMailAttachments(attachDT, False)
 

@@ -24,9 +24,7 @@ Partial Public Class FrmSentBoxList
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not IsPostBack Then
-            Dim ParaCode As String = objParamBox.Item("aceWordNum").ToString
-
-            ctl_mailGroupCode.Text = ParaCode
+            ctl_mailGroupCode.Text = objParamBox.Item("aceWordNum").ToString
             If ctl_mailGroupCode.Text <> "" Then
                 ctl_mailGroupCode.Enabled = False
                 BindGridData()
