@@ -19,8 +19,8 @@
 <asp:DataList ID="DataList1" runat="server">
   <ItemTemplate><a href='DownloadFiles.ashx?tableName=<%# HttpUtility.UrlEncode(Request.QueryString["TableName"]) %>Attachment&amp;mailYear=<%# HttpUtility.UrlEncode(Request.QueryString["MailYear"]) %>&amp;mailNo=<%# HttpUtility.UrlEncode(Request.QueryString["MailNo"]) %>&amp;sentMailNo=<%# HttpUtility.UrlEncode(Request.QueryString["MailSentNo"]) %>&amp;trashNo=<%# HttpUtility.UrlEncode(Request.QueryString["trashNo"]) %>&amp;attNo=<%# Eval("attNo") %>'><%# HttpUtility.HtmlEncode(Eval("attFileName")) %>.<%# HttpUtility.HtmlEncode(Eval("attExtension")) %></a></ItemTemplate>
 </asp:DataList>
-<input type="hidden" id="ctl_MailYear" runat="server" />
-<input type="hidden" id="ctl_MailNo" runat="server" />
+<input type="hidden" id="ctl_mailYear" runat="server" />
+<input type="hidden" id="ctl_mailNo" runat="server" />
 <input type="hidden" id="ctl_mailCreateDTime" runat="server" />
 <input type="hidden" id="ctl_mailCreateUser" runat="server" />
 </form>

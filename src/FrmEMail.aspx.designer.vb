@@ -157,22 +157,22 @@ Partial Public Class FrmEMail
     Protected WithEvents ctl_mailContent As Global.CKEditor.NET.CKEditorControl
 
     '''<summary>
-    '''ctl_MailYear 控制項。
+    '''ctl_mailYear 控制項。
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
     '''修改將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
-    Protected WithEvents ctl_MailYear As Global.System.Web.UI.HtmlControls.HtmlInputHidden
+    Protected WithEvents ctl_mailYear As Global.System.Web.UI.HtmlControls.HtmlInputHidden
 
     '''<summary>
-    '''ctl_MailNo 控制項。
+    '''ctl_mailNo 控制項。
     '''</summary>
     '''<remarks>
     '''自動產生的欄位。
     '''修改將欄位宣告從設計工具檔案移到程式碼後置檔案。
     '''</remarks>
-    Protected WithEvents ctl_MailNo As Global.System.Web.UI.HtmlControls.HtmlInputHidden
+    Protected WithEvents ctl_mailNo As Global.System.Web.UI.HtmlControls.HtmlInputHidden
 
     '''<summary>
     '''ctl_mailCreateDTime 控制項。
